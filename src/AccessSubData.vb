@@ -462,6 +462,7 @@ Public Class AccessSubData
                                 Dim Cmd As New OleDbCommand(Queries.DELAWAITSUB, m_Con)
                                 Cmd.Parameters.AddWithValue("[Status]", SubStatString(SubStat.AWAITING_SUBMISSION))
                                 Cmd.ExecuteNonQuery()
+                                DeleteAwaitingSubmission = True
                         End If
                 Catch ex As Exception
                 End Try
@@ -503,7 +504,7 @@ Public Class AccessSubData
                 Return (Rec)
         End Function
 
-        Protected Function GetSubRec(ByVal Con As OleDbConnection, ByVal ID As String) As SubRecord
+        Protected Overloads Function GetSubRec(ByVal Con As OleDbConnection, ByVal ID As String) As SubRecord
                 Dim Rec As SubRecord = Nothing
                 Dim DR As OleDbDataReader = Nothing
                 Try
@@ -534,7 +535,7 @@ Public Class AccessSubData
         ''' <summary>
         ''' Only the first row with this correlation ID is returned.
         ''' </summary>
-        Public Function GetSubRecOnCID(ByVal Con As OleDbConnection, ByVal ID As String) As SubRecord
+        Public Overloads Function GetSubRecOnCID(ByVal Con As OleDbConnection, ByVal ID As String) As SubRecord
                 Dim Rec As SubRecord = Nothing
                 Dim DR As OleDbDataReader = Nothing
                 Try
@@ -933,7 +934,7 @@ Public Class AccessSubData
         ''' A new record writes every column. An existing record writes only the columns whose
         ''' Touched flag is set.
         ''' </summary>
-        Protected Function SaveSubRec(ByVal Con As OleDb.OleDbConnection, ByRef Rec As SubRecord) As Boolean
+        Protected Overloads Function SaveSubRec(ByVal Con As OleDb.OleDbConnection, ByRef Rec As SubRecord) As Boolean
                 Dim Res As Boolean
                 Try
                         Dim B As New SQLBuilder

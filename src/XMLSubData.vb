@@ -241,7 +241,7 @@ Public Class XMLSubData
     ''' This overload works on a document the caller has already loaded under its lock, rather than
     ''' rereading the file.
     ''' </summary>
-    Protected Function GetSubRec(ByVal Doc As XmlDocument, ByVal ID As String) As SubRecord
+    Protected Overloads Function GetSubRec(ByVal Doc As XmlDocument, ByVal ID As String) As SubRecord
         Dim Ret As SubRecord = Nothing
         Dim Nd As XmlNode = SubNode(Doc, ID)
         If Not Nd Is Nothing Then
@@ -259,7 +259,7 @@ Public Class XMLSubData
         Return Ret
     End Function
 
-    Protected Function GetSubRecOnCID(ByVal Doc As XmlDocument, ByVal ID As String) As SubRecord
+    Protected Overloads Function GetSubRecOnCID(ByVal Doc As XmlDocument, ByVal ID As String) As SubRecord
         Dim Ret As SubRecord = Nothing
         Dim Nd As XmlNode = SubNodeC(Doc, ID)
         If Not Nd Is Nothing Then
@@ -511,7 +511,7 @@ Public Class XMLSubData
         Return Ret
     End Function
 
-    Public Sub SaveSubRec(ByRef Doc As XmlDocument, ByRef Rec As SubRecord)
+    Public Overloads Sub SaveSubRec(ByRef Doc As XmlDocument, ByRef Rec As SubRecord)
         Dim Nd As XmlNode
         Dim SD As XmlNode
         If Rec.RecID = "" Then

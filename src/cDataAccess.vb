@@ -249,7 +249,7 @@ Public MustInherit Class cDataAccess
     End If
   End Function
 
-  Protected Function StoB(S As String) As Boolean
+  Protected Friend Shared Function StoB(S As String) As Boolean
     ' The check is trimmed and case-insensitive. Anything outside this set, including "", is
     ' False.
     Dim US As String = UCase(Trim(S))
