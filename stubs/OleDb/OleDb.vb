@@ -44,6 +44,10 @@ Namespace System.Data.OleDb
   Public Class OleDbConnection
     Private ReadOnly m_File As String
     Friend Sqlite As SqliteConnection
+    ''' <summary>
+    ''' Every table's column names, read once when the database opens.
+    ''' </summary>
+    Friend ReadOnly Columns As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
 
     Public Sub New(ConnectionString As String)
       Dim B As New Common.DbConnectionStringBuilder With {.ConnectionString = ConnectionString}
@@ -67,6 +71,13 @@ Namespace System.Data.OleDb
             Cmd.ExecuteNonQuery()
           End Using
         End If
+        Using Cmd As New SqliteCommand("SELECT p.name FROM sqlite_master m, pragma_table_info(m.name) p WHERE m.type='table'", Sqlite)
+          Using DR As SqliteDataReader = Cmd.ExecuteReader()
+            While DR.Read()
+              Columns.Add(DR.GetString(0))
+            End While
+          End Using
+        End Using
       Catch ex As Exception
         Throw New OleDbException(ex.Message, ex)
       End Try
@@ -76,17 +87,6 @@ Namespace System.Data.OleDb
       Sqlite.Close()
     End Sub
 
-    Friend Function Columns() As HashSet(Of String)
-      Dim Names As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
-      Using Cmd As New SqliteCommand("SELECT p.name FROM sqlite_master m, pragma_table_info(m.name) p WHERE m.type='table'", Sqlite)
-        Using DR As SqliteDataReader = Cmd.ExecuteReader()
-          While DR.Read()
-            Names.Add(DR.GetString(0))
-          End While
-        End Using
-      End Using
-      Return Names
-    End Function
   End Class
 
   Public Class OleDbParameterCollection
@@ -132,8 +132,7 @@ Namespace System.Data.OleDb
     Private Function Translate() As SqliteCommand
       Dim Sql As String = Regex.Replace(m_Sql, "DELETE \* FROM", "DELETE FROM", RegexOptions.IgnoreCase)
       Sql = Sql.Replace("@@IDENTITY", "last_insert_rowid()")
-      Dim Cols As HashSet(Of String) = m_Con.Columns()
-      Sql = Regex.Replace(Sql, "\[(\w+)\]", Function(M) If(Cols.Contains(M.Groups(1).Value), M.Value, "?"))
+      Sql = Regex.Replace(Sql, "\[(\w+)\]", Function(M) If(m_Con.Columns.Contains(M.Groups(1).Value), M.Value, "?"))
       Dim Cmd As New SqliteCommand(Sql, m_Con.Sqlite)
       For Each V As Object In Parameters.Values
         Cmd.Parameters.Add(New SqliteParameter With {.Value = V})
