@@ -31,12 +31,13 @@ Public Class XMLSubData
         Get
             Dim XD As New XmlDocument
             Try
-                ' A file just created by FileMode.OpenOrCreate is empty and fails to load. The
-                ' exception is swallowed, so callers get an empty XmlDocument and SaveSubRec then
-                ' builds the SubData root.
+                ' A file just created by FileMode.OpenOrCreate is empty and fails to load. Only
+                ' then is the exception swallowed, so callers get an empty XmlDocument and
+                ' SaveSubRec builds the SubData root. A file with content that fails to load is
+                ' passed on to the caller, which leaves it unwritten.
                 XD.Load(FS)
             Catch ex As Exception
-
+                If FS.Length > 0 Then Throw
             End Try
             Return XD
         End Get
@@ -45,13 +46,22 @@ Public Class XMLSubData
     Protected ReadOnly Property XMLDoc() As Object
         Get
             Dim XD As New XmlDocument
-            Try
-                ' Reads the file without any lock. A failed load yields an empty document, on
-                ' which every lookup returns no nodes.
-                XD.Load(DataFile)
-            Catch ex As Exception
-
-            End Try
+            ' Reads the file without any lock. While a writer holds it, the load is tried again
+            ' as the writers do. A missing or unreadable file yields an empty document, on which
+            ' every lookup returns no nodes.
+            For Cnt As Integer = 0 To 10
+                Try
+                    XD.Load(DataFile)
+                    Exit For
+                Catch ex As FileNotFoundException
+                    Exit For
+                Catch ex As IOException
+                    Randomize()
+                    Threading.Thread.Sleep(Int(Rnd() * 20) + 1)
+                Catch ex As Exception
+                    Exit For
+                End Try
+            Next
             Return (XD)
         End Get
     End Property

@@ -243,7 +243,7 @@ Public MustInherit Class cDataAccess
   Protected Function FormatTimeStamp(T As String) As String
     ' Input that is not a date gives "" rather than an error.
     If IsDate(T) Then
-      Return Format(T, "yyyy-MM-dd HH:mm:ss")
+      Return Format(CDate(T), "yyyy-MM-dd HH:mm:ss")
     Else
       Return ""
     End If
