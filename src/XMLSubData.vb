@@ -43,7 +43,7 @@ Public Class XMLSubData
         End Get
     End Property
 
-    Protected ReadOnly Property XMLDoc() As Object
+    Protected ReadOnly Property XMLDoc() As XmlDocument
         Get
             Dim XD As New XmlDocument
             ' Reads the file without any lock. While a writer holds it, the load is tried again
@@ -171,41 +171,24 @@ Public Class XMLSubData
     End Sub
 
     Protected Function GenerateSubRec(ByVal Nd As XmlNode) As SubRecord
-        Dim N As String = "RecID"
-        Dim RID As String = GetTextTest(Nd, N)
-        N = "SenderID"
-        Dim Snd As String = GetTextTest(Nd, N)
-        N = "TimeStamp"
-        Dim TS As String = GetTextTest(Nd, N)
-        N = "CorrelationID"
-        Dim CID As String = GetTextTest(Nd, N)
-        N = "SubmissionType"
-        Dim SubType As String = GetTextTest(Nd, N)
-        N = "xmlFile"
-        Dim xmlfn As String = ConvertToAbsolute(GetTextTest(Nd, N))
-        N = "RecFile"
-        Dim Recfn As String = ConvertToAbsolute(GetTextTest(Nd, N))
-        N = "ErrorFile"
-        Dim Errfn As String = ConvertToAbsolute(GetTextTest(Nd, N))
-        N = "IRmark"
-        Dim IRMark As String = GetTextTest(Nd, N)
-        N = "Status"
-        Dim Stat As String = GetTextTest(Nd, N)
-        N = "ClassString"
-        Dim Class_ As String = GetTextTest(Nd, N)
-        N = "documentRef"
-        Dim DocRef As String = GetTextTest(Nd, N)
-        N = "MinDate"
-        Dim MinDate As String = GetTextTest(Nd, N)
-        N = "MaxDate"
-        Dim MaxDate As String = GetTextTest(Nd, N)
-        N = "TestServer"
-        Dim TestSrv As String = GetTextTest(Nd, N)
-        N = "TestInLive"
-        ' Arguments must stay in the SubRecord constructor's order. TestInLive, the last one, is
-        ' read inline from N.
+        Dim RID As String = GetTextTest(Nd, "RecID")
+        Dim Snd As String = GetTextTest(Nd, "SenderID")
+        Dim TS As String = GetTextTest(Nd, "TimeStamp")
+        Dim CID As String = GetTextTest(Nd, "CorrelationID")
+        Dim SubType As String = GetTextTest(Nd, "SubmissionType")
+        Dim xmlfn As String = ConvertToAbsolute(GetTextTest(Nd, "xmlFile"))
+        Dim Recfn As String = ConvertToAbsolute(GetTextTest(Nd, "RecFile"))
+        Dim Errfn As String = ConvertToAbsolute(GetTextTest(Nd, "ErrorFile"))
+        Dim IRMark As String = GetTextTest(Nd, "IRmark")
+        Dim Stat As String = GetTextTest(Nd, "Status")
+        Dim Class_ As String = GetTextTest(Nd, "ClassString")
+        Dim DocRef As String = GetTextTest(Nd, "documentRef")
+        Dim MinDate As String = GetTextTest(Nd, "MinDate")
+        Dim MaxDate As String = GetTextTest(Nd, "MaxDate")
+        Dim TestSrv As String = GetTextTest(Nd, "TestServer")
+        ' Arguments must stay in the SubRecord constructor's order.
         Dim S As New SubRecord(RID, Snd, TS, CID, SubType, xmlfn, Recfn, Errfn, IRMark, Stat, Class_, DocRef, MinDate,
-                               MaxDate, TestSrv, GetTextTest(Nd, N))
+                               MaxDate, TestSrv, GetTextTest(Nd, "TestInLive"))
         S.SetOrig()
         Return S
     End Function
@@ -282,7 +265,7 @@ Public Class XMLSubData
                                          ByVal SubTo As String, ByVal Sender As String,
                                          ByVal Type As String, ByVal ExcTest As Boolean) As SubRecord()
         Dim Nds As XmlNodeList = SubNodes
-        Dim N As New Integer
+        Dim N As Integer
         Dim Ret() As SubRecord = Nothing
         For J As Integer = 0 To Nds.Count - 1
             Dim S As SubRecord = GenerateSubRec(Nds(J))
@@ -301,7 +284,7 @@ Public Class XMLSubData
                                          ByVal SubTo As String, ByVal Sender As String,
                                          ByVal Type As String, ByVal Ref As String, ByVal ExcTest As Boolean) As SubRecord()
         Dim Nds As XmlNodeList = SubNodes
-        Dim N As New Integer
+        Dim N As Integer
         Dim Ret() As SubRecord = Nothing
         For J As Integer = 0 To Nds.Count - 1
             Dim S As SubRecord = GenerateSubRec(Nds(J))
@@ -543,42 +526,26 @@ Public Class XMLSubData
             Nd = SubNode(Doc, Rec.RecID)
         End If
 
-        Dim N As String = "RecID"
-        SetTextTest(Nd, N, Rec.RecID, True)
-        N = "SenderID"
+        SetTextTest(Nd, "RecID", Rec.RecID, True)
         ' A field is written only when its Touched flag is set, so values unchanged since loading
         ' are left as they are in the node. RecID is always written.
-        SetTextTest(Nd, N, Rec.SenderID, Rec.Touched_SenderID)
-        N = "TimeStamp"
-        SetTextTest(Nd, N, Rec.TimeStamp, Rec.Touched_TimeStamp)
-        N = "CorrelationID"
-        SetTextTest(Nd, N, Rec.CorrelationID, Rec.Touched_CorrelationID)
-        N = "SubmissionType"
-        SetTextTest(Nd, N, Rec.SubmissionType, Rec.Touched_SubmissionType)
-        N = "xmlFile"
+        SetTextTest(Nd, "SenderID", Rec.SenderID, Rec.Touched_SenderID)
+        SetTextTest(Nd, "TimeStamp", Rec.TimeStamp, Rec.Touched_TimeStamp)
+        SetTextTest(Nd, "CorrelationID", Rec.CorrelationID, Rec.Touched_CorrelationID)
+        SetTextTest(Nd, "SubmissionType", Rec.SubmissionType, Rec.Touched_SubmissionType)
         ' Paths are stored through ConvertToRelative and read back through ConvertToAbsolute in
         ' GenerateSubRec. Both directions must change together.
-        SetTextTest(Nd, N, ConvertToRelative(Rec.xmlFile), Rec.Touched_xmlFile)
-        N = "RecFile"
-        SetTextTest(Nd, N, ConvertToRelative(Rec.RecFile), Rec.Touched_RecFile)
-        N = "ErrorFile"
-        SetTextTest(Nd, N, ConvertToRelative(Rec.ErrorFile), Rec.Touched_ErrorFile)
-        N = "IRmark"
-        SetTextTest(Nd, N, Rec.IRmark, Rec.Touched_IRmark)
-        N = "Status"
-        SetTextTest(Nd, N, Rec.Status, Rec.Touched_Status)
-        N = "ClassString"
-        SetTextTest(Nd, N, Rec.ClassString, Rec.Touched_ClassString)
-        N = "documentRef"
-        SetTextTest(Nd, N, Rec.documentRef, Rec.Touched_documentRef)
-        N = "MinDate"
-        SetTextTest(Nd, N, Rec.MinDate, Rec.Touched_MinDate)
-        N = "MaxDate"
-        SetTextTest(Nd, N, Rec.MaxDate, Rec.Touched_MaxDate)
-        N = "TestServer"
-        SetTextTest(Nd, N, Rec.TestServer, Rec.Touched_TestServer)
-        N = "TestInLive"
-        SetTextTest(Nd, N, Rec.TestInLive, Rec.Touched_TestInLive)
+        SetTextTest(Nd, "xmlFile", ConvertToRelative(Rec.xmlFile), Rec.Touched_xmlFile)
+        SetTextTest(Nd, "RecFile", ConvertToRelative(Rec.RecFile), Rec.Touched_RecFile)
+        SetTextTest(Nd, "ErrorFile", ConvertToRelative(Rec.ErrorFile), Rec.Touched_ErrorFile)
+        SetTextTest(Nd, "IRmark", Rec.IRmark, Rec.Touched_IRmark)
+        SetTextTest(Nd, "Status", Rec.Status, Rec.Touched_Status)
+        SetTextTest(Nd, "ClassString", Rec.ClassString, Rec.Touched_ClassString)
+        SetTextTest(Nd, "documentRef", Rec.documentRef, Rec.Touched_documentRef)
+        SetTextTest(Nd, "MinDate", Rec.MinDate, Rec.Touched_MinDate)
+        SetTextTest(Nd, "MaxDate", Rec.MaxDate, Rec.Touched_MaxDate)
+        SetTextTest(Nd, "TestServer", Rec.TestServer, Rec.Touched_TestServer)
+        SetTextTest(Nd, "TestInLive", Rec.TestInLive, Rec.Touched_TestInLive)
         ' Called after writing, as GenerateSubRec does after reading, so the record's current
         ' values become its baseline.
         Rec.SetOrig()
