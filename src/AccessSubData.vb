@@ -540,9 +540,7 @@ Public Class AccessSubData
                 Dim DR As OleDbDataReader = Nothing
                 Try
                         Dim Cmd As New OleDbCommand(Queries.SELECTSUBRECONCORR, Con)
-                        ' The name is ignored. The value is bound to the CorrelationID
-                        ' placeholder.
-                        Cmd.Parameters.AddWithValue("[SubID]", ID)
+                        Cmd.Parameters.AddWithValue("[CorrID]", ID)
                         DR = Cmd.ExecuteReader()
                         If DR.Read Then
                                 Rec = GenerateSubRec(DR)

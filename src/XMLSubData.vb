@@ -791,7 +791,7 @@ Public Class XMLSubData
                 Dim XD As XmlDocument = XMLDoc(FS)
                 Dim L As XmlNodeList = SubNodeIR(XD, IRMark, DocTyp)
                 If Not L Is Nothing And L.Count > 0 Then
-                    Dim LTestServer As Integer = 0
+                    Dim LiveCount As Integer = 0
                     For I As Integer = 0 To L.Count - 1
                         ' Entries flagged TestServer or TestInLive are skipped, and so are entries
                         ' whose Status is exactly "ERROR". Only the remaining live filings count
@@ -811,13 +811,13 @@ Public Class XMLSubData
                                     DT = Tim
                                     Status = GetTextTest(L(I), "Status")
                                 End If
-                                LTestServer += 1
+                                LiveCount += 1
                             End If
                         End If
                     Next I
                     ' True only when at least one live, non-error entry has the same IRmark and
                     ' SubmissionType.
-                    Ret = LTestServer > 0
+                    Ret = LiveCount > 0
                 End If
             Catch ex As Exception
             End Try
